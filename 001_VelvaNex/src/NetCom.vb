@@ -160,29 +160,27 @@ Public Class NetCom
 		If _AdaptersDataDict.ContainsKey(IPv4UnicastAddress) = False Then
 			Try
 				' open the adapter
-				Dim localIPEndPoint As New IPEndPoint(IPv4UnicastAddress, LocalPort)
+				Dim localIPEndPoint As New IPEndPoint(IPAddress.Any, LocalPort)
 				Dim remoteIPEndPoint As New IPEndPoint(0, 0)
 				Dim SenderRemote As EndPoint = remoteIPEndPoint
 
 				Dim LocalUDPSocketRX As New Sockets.Socket(Sockets.AddressFamily.InterNetwork, Sockets.SocketType.Dgram, Sockets.ProtocolType.Udp)
-				Dim LocalUDPSocketTX As New Sockets.Socket(Sockets.AddressFamily.InterNetwork, Sockets.SocketType.Dgram, Sockets.ProtocolType.Udp)
 				Dim MyUdpState As New UdpState
 				Dim AdapterData As New AdapterData
-				' ReuseAddress must be set before each Bind. Without it the TX socket cannot
-				' bind the same address and port as the RX socket, and the Bind throws
-				' SocketException. Sharing the endpoint makes replies leave from the port
-				' peers send to.
+				' One socket both receives and sends, so replies come back to the socket that
+				' reads. It binds the wildcard address, as Linux delivers broadcasts only there,
+				' and may send to the broadcast address. ReuseAddress lets every adapter bind the
+				' same port.
 				LocalUDPSocketRX.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, True)
+				LocalUDPSocketRX.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.Broadcast, True)
 				LocalUDPSocketRX.Bind(localIPEndPoint)
-				LocalUDPSocketTX.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, True)
-				LocalUDPSocketTX.Bind(localIPEndPoint)
 				MyUdpState.udps = LocalUDPSocketRX
 				MyUdpState.adapter = IPv4UnicastAddress
 				MyUdpState.ep = SenderRemote
 				Dim ar As IAsyncResult = LocalUDPSocketRX.BeginReceiveFrom(AdapterData.LocalUDPSocketBuffer, 0, AdapterData.LocalUDPSocketBuffer.Length, SocketFlags.None, SenderRemote, AddressOf DataReceived, MyUdpState)
 				_AdaptersDataDict.Add(IPv4UnicastAddress, AdapterData)
 				_AdaptersDataDict(IPv4UnicastAddress).LocalUDPSocketRX = LocalUDPSocketRX
-				_AdaptersDataDict(IPv4UnicastAddress).LocalUDPSocketTX = LocalUDPSocketTX
+				_AdaptersDataDict(IPv4UnicastAddress).LocalUDPSocketTX = LocalUDPSocketRX
 				' Shared by all adapters, so the last adapter opened sets the ports used for
 				' LAN broadcasts and for reopening.
 				_LocalPort = LocalPort
@@ -208,10 +206,7 @@ Public Class NetCom
 		_Semaphore1.WaitOne()
 
 		For Each p As KeyValuePair(Of IPAddress, AdapterData) In _AdaptersDataDict
-			p.Value.LocalUDPSocketRX.Shutdown(SocketShutdown.Both)
 			p.Value.LocalUDPSocketRX.Close()
-			p.Value.LocalUDPSocketTX.Shutdown(SocketShutdown.Both)
-			p.Value.LocalUDPSocketTX.Close()
 		Next
 
 		'the semaphore needs to be released in the close down routine

@@ -35,4 +35,18 @@ Module Utils
     End Function
 #End Region
 
+#Region " Platform and text"
+    Friend Function OperatingSystemIsWindows() As Boolean
+        Return Environment.OSVersion.Platform = PlatformID.Win32NT
+    End Function
+    ' Tabs become spaces, runs of spaces one space, and the ends are trimmed.
+    Friend Function ReplaceMultipleSpacesAndTabAndTrim(ByVal s As String) As String
+        s = s.Replace(vbTab, " ")
+        While s.Contains("  ")
+            s = s.Replace("  ", " ")
+        End While
+        Return s.Trim
+    End Function
+#End Region
+
 End Module

@@ -122,8 +122,11 @@ Public Class Form1
     Private Sub TransferReply(ByVal TransferReplyData As ClientRPC.TransferReplyType) Handles _ClientRPC.TransferReply
         Dim pair2 As SlotIndexValuePair
 
+        ' Each returned server slot value goes into the client slot paired with it.
         For Each pair2 In TransferReplyData.IndexValuePairList
-            Pribevel.Slots.WriteSlot(pair2.Index, pair2.Value)
+            For Each pair As SlotIndexIndexPair In ServerClientList.List
+                If pair.Left = pair2.Index Then Pribevel.Slots.WriteSlot(pair.Right, pair2.Value)
+            Next
         Next
     End Sub
 

@@ -6,9 +6,9 @@ Imports System.Net
 Imports System.Net.Sockets
 
 ''' <summary>
-''' Owns one receive and one send socket per opened IPv4 adapter, plus one transaction record per
-''' remote IP that has sent a packet. Those records hold the reply endpoint and the per-device
-''' counters.
+''' Owns one socket per opened IPv4 adapter, which both receives and sends, plus one transaction
+''' record per remote IP that has sent a packet. Those records hold the reply endpoint and the
+''' per-device counters.
 ''' </summary>
 Public Class NetCom
 
@@ -179,7 +179,7 @@ Public Class NetCom
         'IF THIS IP COM OBJECT DOES NOT EXISTS
         If Not _AdaptersDataDict.ContainsKey(IPv4UnicastAddress) Then
             Try
-                Dim LocalLoopbackEndPoint As New IPEndPoint(IPv4UnicastAddress, LocalPort)
+                Dim LocalLoopbackEndPoint As New IPEndPoint(IPAddress.Any, LocalPort)
                 'SPECIAL ENDPOINT RX ASYNC MUST BE SET ANY IP AND ANY PORT
                 'ANY IP  ANY PORT ARE SET BY 0 ON THE IP AND ON THE PORT
                 Dim AsyncAnyEndPoint As New IPEndPoint(0, 0)
@@ -189,20 +189,18 @@ Public Class NetCom
 
                 'CREATE HIGH PERFORMANCE UDP BINDED SOCKETS
                 Dim RXUdpSocket As New Net.Sockets.Socket(Net.Sockets.AddressFamily.InterNetwork, Net.Sockets.SocketType.Dgram, Net.Sockets.ProtocolType.Udp)
-                Dim TXUdpSocket As New Net.Sockets.Socket(Net.Sockets.AddressFamily.InterNetwork, Net.Sockets.SocketType.Dgram, Net.Sockets.ProtocolType.Udp)
 
                 'INITIALIZE UDP STATE PER EACH OPENED INTERFACE
                 Dim UdpStateStructure As New UdpState
 
                 Dim NewAdapter As New AdapterData
-                ' Both sockets bind the same local address and port. Without ReuseAddress the
-                ' second Bind throws. Replies from devices then reach the RX socket on the port
-                ' the TX socket sent from.
+                ' One socket both receives and sends, so replies come back to the socket that
+                ' reads. It binds the wildcard address, as Linux delivers broadcasts only there,
+                ' and may send to the broadcast address. ReuseAddress lets every adapter bind the
+                ' same port.
                 RXUdpSocket.SetSocketOption(Net.Sockets.SocketOptionLevel.Socket, Net.Sockets.SocketOptionName.ReuseAddress, True)
+                RXUdpSocket.SetSocketOption(Net.Sockets.SocketOptionLevel.Socket, Net.Sockets.SocketOptionName.Broadcast, True)
                 RXUdpSocket.Bind(LocalLoopbackEndPoint)
-
-                TXUdpSocket.SetSocketOption(Net.Sockets.SocketOptionLevel.Socket, Net.Sockets.SocketOptionName.ReuseAddress, True)
-                TXUdpSocket.Bind(LocalLoopbackEndPoint)
 
                 ' This state object travels with every receive on this adapter, so DataReceived
                 ' knows which adapter and buffer the packet used.
@@ -218,7 +216,7 @@ Public Class NetCom
                 ' Returns False without touching anything if the address is already open. A rescan
                 ' therefore opens only new adapters and leaves running ones alone.
                 _AdaptersDataDict.Item(IPv4UnicastAddress).LocalUDPSocketRX = RXUdpSocket
-                _AdaptersDataDict.Item(IPv4UnicastAddress).LocalUDPSocketTX = TXUdpSocket
+                _AdaptersDataDict.Item(IPv4UnicastAddress).LocalUDPSocketTX = RXUdpSocket
                 _LocalPort = LocalPort
                 _RemotePort = RemotePort
 
@@ -242,11 +240,7 @@ Public Class NetCom
 
         'CLOSE ALL UDP SOCKETS
         For Each Adapter As KeyValuePair(Of IPAddress, AdapterData) In _AdaptersDataDict
-            Adapter.Value.LocalUDPSocketRX.Shutdown(System.Net.Sockets.SocketShutdown.Both)
             Adapter.Value.LocalUDPSocketRX.Close()
-
-            Adapter.Value.LocalUDPSocketTX.Shutdown(System.Net.Sockets.SocketShutdown.Both)
-            Adapter.Value.LocalUDPSocketTX.Close()
         Next
 
         'RELEASE THE SEMAPHORE
