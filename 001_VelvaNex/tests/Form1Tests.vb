@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Net
 Imports VelvaNex
-Imports VelvaNex.Pribevel
+Imports Pribevel
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
-Imports SellaZa.Pribevel
+Imports Pribevel
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 

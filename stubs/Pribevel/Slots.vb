@@ -4,7 +4,7 @@
 Imports System.IO
 Imports System.IO.MemoryMappedFiles
 
-Namespace Pribevel
+Namespace Global.Pribevel
     Public Class Slots
         Private Const SlotCount As Integer = 1000
         Private Shared ReadOnly View As MemoryMappedViewAccessor = MemoryMappedFile.CreateFromFile(Path.Combine(Path.GetTempPath(), "Pribevel.Slots"), FileMode.OpenOrCreate, Nothing, SlotCount * 4).CreateViewAccessor()
