@@ -70,7 +70,7 @@ Public Class Form1Tests
 
     <Fact>
     Public Sub ServerOnlyAnswersFromItsOwnSlotsUntilTheModeChanges()
-        Dim form As Form1 = OpenForm(ServerModes.ServerOnly)
+        Dim form As Form1 = OpenForm(ServerModes.ServerOnly, "ServerLocalPort 49155")
         Dim client As New ClientRPC
         Dim scanIds As New List(Of Integer)
         Dim server As IPAddress = Nothing
@@ -133,7 +133,7 @@ Public Class Form1Tests
         Dim form As Form1 = OpenForm(ServerModes.ClientServer, "slot 1 to server 5")
         Try
             Assert.True(PumpUntil(Function() form.Label_Stats.Text.Contains("Servers 1 ")), form.Label_Stats.Text)
-            Assert.True(Stat_Quality > 0 AndAlso Stat_FPS > 0 AndAlso Stat_DelayMS >= 0, form.Label_Stats.Text)
+            Assert.True(Stat_Quality > 0 AndAlso Stat_FPS > 0 AndAlso Stat_DelayMS > 0, form.Label_Stats.Text)
         Finally
             form.Close()
         End Try
