@@ -8,10 +8,6 @@ Imports Pribevel
 ' Each test drives the real Form1 in a working folder of its own, inside stubs/lan.sh.
 Public Class Form1Tests
 
-    Private Shared Function Lines(file As String) As String()
-        Return System.IO.File.ReadAllLines(file)
-    End Function
-
     Private Shared Function OpenForm() As SellaZa.Form1
         Dim form As New SellaZa.Form1
         form.Show()
@@ -34,10 +30,10 @@ Public Class Form1Tests
 
         OpenForm().Close()
 
-        Assert.Equal({"3", "7", "9"}, Lines("ClientList.cfg"))
-        Assert.Equal(Enumerable.Range(1, 999).Select(Function(n) n.ToString()), Lines("ServerList.cfg"))
-        Assert.Equal({"2;4", "6;8"}, Lines("ClientServerList.cfg"))
-        Assert.Empty(Lines("ServerClientList.cfg"))
+        Assert.Equal({"3", "7", "9"}, File.ReadAllLines("ClientList.cfg"))
+        Assert.Equal(Enumerable.Range(1, 999).Select(Function(n) n.ToString()), File.ReadAllLines("ServerList.cfg"))
+        Assert.Equal({"2;4", "6;8"}, File.ReadAllLines("ClientServerList.cfg"))
+        Assert.Empty(File.ReadAllLines("ServerClientList.cfg"))
     End Sub
 
     <Fact>
@@ -103,10 +99,10 @@ Public Class Form1Tests
             form.Close()
         End Try
 
-        Assert.Equal({"1", "11", "12", "13", "14"}, Lines("ClientList.cfg"))
-        Assert.Equal({"5", "20", "22", "23", "24"}, Lines("ServerList.cfg"))
-        Assert.Empty(Lines("ClientServerList.cfg"))
-        Assert.Equal({"5;2", "21;10"}, Lines("ServerClientList.cfg"))
+        Assert.Equal({"1", "11", "12", "13", "14"}, File.ReadAllLines("ClientList.cfg"))
+        Assert.Equal({"5", "20", "22", "23", "24"}, File.ReadAllLines("ServerList.cfg"))
+        Assert.Empty(File.ReadAllLines("ClientServerList.cfg"))
+        Assert.Equal({"5;2", "21;10"}, File.ReadAllLines("ServerClientList.cfg"))
     End Sub
 
 End Class
