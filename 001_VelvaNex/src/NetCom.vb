@@ -31,6 +31,8 @@ Public Class NetCom
 
 	' sub to send answer
 	Friend Sub TX(ByVal IP As IPAddress, ByVal Data() As Byte)
+		' Held so DataReceived and CloseCom cannot change the dictionaries meanwhile.
+		_Semaphore1.WaitOne()
 		Try
 
 			' Sends to the IP that sent the request/command from the adapter
@@ -47,6 +49,8 @@ Public Class NetCom
 			Debug.Print("IP value not handled")
 		Catch ex As Exception
 			ShowException(ex)
+		Finally
+			_Semaphore1.Release()
 		End Try
 	End Sub
 
@@ -125,12 +129,14 @@ Public Class NetCom
 		End If
 
 		_TransactionsDataDict(IP).RequestCounter += 1
+		_TotalRequestCounter += 1
 	End Sub
 
 	Friend Sub ReplayTrans(ByVal IP As IPAddress)
 		If _TransactionsDataDict.ContainsKey(IP) = True Then
 			' Counts only for known addresses. Unknown ones are ignored.
 			_TransactionsDataDict(IP).ReplayCounter += 1
+			_TotalReplayCounter += 1
 		End If
 	End Sub
 
@@ -158,13 +164,14 @@ Public Class NetCom
 		' An address that is already open is skipped and returns False, so a rescan opens only
 		' new adapters.
 		If _AdaptersDataDict.ContainsKey(IPv4UnicastAddress) = False Then
+			Dim LocalUDPSocketRX As Sockets.Socket = Nothing
 			Try
 				' open the adapter
 				Dim localIPEndPoint As New IPEndPoint(IPAddress.Any, LocalPort)
 				Dim remoteIPEndPoint As New IPEndPoint(0, 0)
 				Dim SenderRemote As EndPoint = remoteIPEndPoint
 
-				Dim LocalUDPSocketRX As New Sockets.Socket(Sockets.AddressFamily.InterNetwork, Sockets.SocketType.Dgram, Sockets.ProtocolType.Udp)
+				LocalUDPSocketRX = New Sockets.Socket(Sockets.AddressFamily.InterNetwork, Sockets.SocketType.Dgram, Sockets.ProtocolType.Udp)
 				Dim MyUdpState As New UdpState
 				Dim AdapterData As New AdapterData
 				' One socket both receives and sends, so replies come back to the socket that
@@ -190,6 +197,7 @@ Public Class NetCom
 
 			Catch ex As SocketException
 				Debug.Print("UDP port" & LocalPort.ToString & " already used on adapter " & IPv4UnicastAddress.ToString)
+				If LocalUDPSocketRX IsNot Nothing Then LocalUDPSocketRX.Close()
 			Catch ex As Exception
 				ShowException(ex)
 			End Try
@@ -200,8 +208,8 @@ Public Class NetCom
 	' Closes initialized ports
 	Private Sub CloseCom()
 
-		' Held while closing so DataReceived cannot be inside its dictionary update. Closing
-		' makes pending receives complete, and DataReceived handles the resulting
+		' Held while closing and clearing so DataReceived cannot be inside its dictionary update.
+		' Closing makes pending receives complete, and DataReceived handles the resulting
 		' ObjectDisposedException.
 		_Semaphore1.WaitOne()
 
@@ -209,12 +217,12 @@ Public Class NetCom
 			p.Value.LocalUDPSocketRX.Close()
 		Next
 
+		_AdaptersDataDict.Clear()
+		_TransactionsDataDict.Clear()
+
 		'the semaphore needs to be released in the close down routine
 		'in order to allow all the waiting threads to wakeup and re-cycle to their end
 		_Semaphore1.Release()
-
-		_AdaptersDataDict.Clear()
-		_TransactionsDataDict.Clear()
 
 		_TotalRequestCounter = 0
 		_TotalReplayCounter = 0
@@ -270,6 +278,7 @@ Public Class NetCom
 			' Refreshed on every packet, so replies go to the port the sender used last, not
 			' the one from its first packet.
 			_TransactionsDataDict(IP).RemoteIPEndPoint = CType(ep, IPEndPoint)
+			ReplayTrans(IP)
 
 			_Semaphore1.Release()
 

@@ -286,13 +286,13 @@ Module TransferFunctions
             For Each uuid As Int32 In ServerUUIDList
                 If uuiddict.ContainsKey(uuid) = False Then uuiddict(uuid) = 1
             Next
+            ServerUUIDList.Clear()
         End SyncLock
         Dim newservers As Int32 = uuiddict.Count
         Stat_Servers += (newservers - Stat_Servers) * 0.1
 
         SentPackets = 0
         ReceivedPackets = 0
-        ServerUUIDList.Clear()
     End Sub
 
 #End Region

@@ -101,6 +101,10 @@ Public Class Form1Tests
             Assert.Equal(slot0, Slots.ReadSlot(0))
             Assert.Equal({8}, reply.Select(Function(p) CInt(p.Index)))
             Assert.Equal(value, reply(0).Value)
+            Dim requests, replies As Integer
+            client.GetTotalConnectionsStats(requests, replies)
+            Assert.Equal(1, requests)
+            Assert.True(replies >= 3, replies & " replies counted")
 
             ' ClientOnly closes the server: scans go unanswered.
             form.ComboBox_Mode.SelectedIndex = ServerModes.ClientOnly

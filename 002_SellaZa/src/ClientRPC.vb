@@ -84,7 +84,7 @@ Public Class ClientRPC
         Next
 
         Array.Copy(BitConverter.GetBytes(CShort(TransferRequestData.SlotIndexList.Count)), 0, buff, indx, 2) : indx += 2 'Number of Index
-        Dim sl As Short
+        Dim sl As UShort
         For Each sl In TransferRequestData.SlotIndexList
             Array.Copy(BitConverter.GetBytes(sl), 0, buff, indx, 2) : indx += 2
         Next

@@ -532,6 +532,7 @@ Public Class Form1
                 End If
                 lin += 1
             Next
+            font.Dispose()
         End Sub
 
         Public Sub Add(ByVal Slot As UShort)
@@ -640,6 +641,7 @@ Public Class Form1
                 End If
                 lin += 1
             Next
+            font.Dispose()
         End Sub
 
         Public Function ListCount() As Short

@@ -24,7 +24,7 @@ Public Class NetCom
     'DATA STRUCTURE USED BY NETCOM
     Private _TransactionsDataDict As New Dictionary(Of System.Net.IPAddress, TransactionData)
     ''' <summary>
-    ''' Guards transaction updates in DataReceived against CloseCom. Only one holder at a time.
+    ''' Guards the dictionaries in TX, DataReceived and CloseCom. Only one holder at a time.
     ''' </summary>
     Private _Semaphore1 As New Threading.Semaphore(1, 1)
     Private _AdaptersDataDict As New Dictionary(Of System.Net.IPAddress, AdapterData)
@@ -39,6 +39,8 @@ Public Class NetCom
     'TX FUNCTION, SEND A PACKET TO ONE DEVICE
     Friend Sub TX(ByVal IP As System.Net.IPAddress, ByVal Data As Byte())
 
+        'LOCK THE SEMAPHORE SO DATARECEIVED AND CLOSECOM CANNOT CHANGE THE DICTIONARIES MEANWHILE
+        _Semaphore1.WaitOne()
         Try
 
             ' A device can be addressed only after a packet from it has arrived, because
@@ -54,6 +56,8 @@ Public Class NetCom
         Catch ex2 As KeyNotFoundException
         Catch ex As Exception
             ShowException(ex)
+        Finally
+            _Semaphore1.Release()
         End Try
     End Sub
 
@@ -140,6 +144,7 @@ Public Class NetCom
             _TransactionsDataDict.Add(IP, NewTransactionData)
         End If
         _TransactionsDataDict.Item(IP).RequestCounter += 1
+        _TotalRequestCounter += 1
     End Sub
 
 
@@ -147,6 +152,7 @@ Public Class NetCom
     Friend Sub ReplayTrans(ByVal IP As IPAddress)
         If _TransactionsDataDict.ContainsKey(IP) Then
             _TransactionsDataDict.Item(IP).ReplayCounter += 1
+            _TotalReplayCounter += 1
         End If
     End Sub
 
@@ -178,6 +184,7 @@ Public Class NetCom
 
         'IF THIS IP COM OBJECT DOES NOT EXISTS
         If Not _AdaptersDataDict.ContainsKey(IPv4UnicastAddress) Then
+            Dim RXUdpSocket As Net.Sockets.Socket = Nothing
             Try
                 Dim LocalLoopbackEndPoint As New IPEndPoint(IPAddress.Any, LocalPort)
                 'SPECIAL ENDPOINT RX ASYNC MUST BE SET ANY IP AND ANY PORT
@@ -188,7 +195,7 @@ Public Class NetCom
                 Dim EpAsync As EndPoint = CType(AsyncAnyEndPoint, EndPoint)
 
                 'CREATE HIGH PERFORMANCE UDP BINDED SOCKETS
-                Dim RXUdpSocket As New Net.Sockets.Socket(Net.Sockets.AddressFamily.InterNetwork, Net.Sockets.SocketType.Dgram, Net.Sockets.ProtocolType.Udp)
+                RXUdpSocket = New Net.Sockets.Socket(Net.Sockets.AddressFamily.InterNetwork, Net.Sockets.SocketType.Dgram, Net.Sockets.ProtocolType.Udp)
 
                 'INITIALIZE UDP STATE PER EACH OPENED INTERFACE
                 Dim UdpStateStructure As New UdpState
@@ -225,6 +232,7 @@ Public Class NetCom
                 'SET OPEN SUCCESS
                 OpenSuccess = True
             Catch ex As Net.Sockets.SocketException
+                If RXUdpSocket IsNot Nothing Then RXUdpSocket.Close()
             Catch ex As Exception
                 ShowException(ex)
             End Try
@@ -243,12 +251,13 @@ Public Class NetCom
             Adapter.Value.LocalUDPSocketRX.Close()
         Next
 
-        'RELEASE THE SEMAPHORE
-        _Semaphore1.Release()
-
         'CLEANUP ALL TRANSACTION AND ADAPTER DATABASES
         _AdaptersDataDict.Clear()
         _TransactionsDataDict.Clear()
+
+        'RELEASE THE SEMAPHORE
+        _Semaphore1.Release()
+
         _TotalRequestCounter = 0
         _TotalReplayCounter = 0
         _TotalReceivedPacketsCounter = 0
@@ -309,6 +318,7 @@ Public Class NetCom
             _TransactionsDataDict.Item(SrcIP).RemoteIPEndPoint = DirectCast(sender, IPEndPoint)
             ' The endpoint is overwritten on every packet, so replies go to the sender's latest
             ' address and port.
+            ReplayTrans(SrcIP)
             _Semaphore1.Release()
             _TotalReceivedPacketsCounter += 1
 

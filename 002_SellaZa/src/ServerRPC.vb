@@ -63,7 +63,7 @@ Public Class ServerRPC
         pos += 1
         'FETCHFIRMWAREVER
         Dim FirmwareVersionBytes As Byte() = BitConverter.GetBytes(_NetCom._FirmwareVer)
-        Array.Copy(ComProtVerBytes, 0, SendBytes, pos, 2)
+        Array.Copy(FirmwareVersionBytes, 0, SendBytes, pos, 2)
         pos += 2
         'SCAN = 0
         SendBytes(pos) = CByte(0)

@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
+Imports System.Reflection
 Imports Pribevel
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
@@ -58,6 +59,9 @@ Public Class Form1Tests
             Dim value As Single = FreshValue()
             Slots.WriteSlot(1, value)
             Assert.True(PumpUntil(Function() Slots.ReadSlot(5) = value), "client slot 1 did not come back in slot 5")
+            Dim requests, replies As Integer
+            CType(GetType(SellaZa.Form1).GetProperty("_ClientRPC", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(form), SellaZa.ClientRPC).GetTotalConnectionsStats(requests, replies)
+            Assert.True(requests > 0 AndAlso replies > 0, requests & " requests, " & replies & " replies counted")
 
             ' Unticked, the server stops answering.
             Raise(form.CheckBox_ServerMode, "OnClick", EventArgs.Empty)
@@ -76,7 +80,8 @@ Public Class Form1Tests
         File.WriteAllLines("ClientList.cfg", {"10", "11", "12", "13", "14"})
         File.WriteAllLines("ServerList.cfg", {"20", "21", "22", "23", "24"})
         File.WriteAllLines("ClientServerList.cfg", {"1;5"})
-        File.WriteAllLines("ServerClientList.cfg", {"5;2"})
+        ' Server slot 40000 is past the signed 16-bit range.
+        File.WriteAllLines("ServerClientList.cfg", {"5;2", "40000;3"})
         Dim form As SellaZa.Form1 = OpenForm()
         Try
             Raise(form.CheckBox_ServerMode, "OnClick", EventArgs.Empty)
@@ -102,7 +107,7 @@ Public Class Form1Tests
         Assert.Equal({"1", "11", "12", "13", "14"}, File.ReadAllLines("ClientList.cfg"))
         Assert.Equal({"5", "20", "22", "23", "24"}, File.ReadAllLines("ServerList.cfg"))
         Assert.Empty(File.ReadAllLines("ClientServerList.cfg"))
-        Assert.Equal({"5;2", "21;10"}, File.ReadAllLines("ServerClientList.cfg"))
+        Assert.Equal({"5;2", "21;10", "40000;3"}, File.ReadAllLines("ServerClientList.cfg"))
     End Sub
 
 End Class
