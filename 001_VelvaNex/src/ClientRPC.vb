@@ -170,8 +170,7 @@ Public Class ClientRPC
                     ScanServerReplyData.FWVer = FirmwareVer
                     ' A scan reply without the 4-byte server id raises no event.
                     If Data.Length < i + 4 Then Exit Sub
-                    Dim ServerUUID As Int32 = BitConverter.ToInt32(Data, i) : i += 4
-                    ScanServerReplyData.ServerUUID = ServerUUID
+                    ScanServerReplyData.ServerUUID = BitConverter.ToInt32(Data, i) : i += 4
                     RaiseEvent ScanServerReply(ScanServerReplyData)
 
 

@@ -168,8 +168,7 @@ Public Class NetCom
 			Try
 				' open the adapter
 				Dim localIPEndPoint As New IPEndPoint(IPAddress.Any, LocalPort)
-				Dim remoteIPEndPoint As New IPEndPoint(0, 0)
-				Dim SenderRemote As EndPoint = remoteIPEndPoint
+				Dim SenderRemote As EndPoint = New IPEndPoint(0, 0)
 
 				LocalUDPSocketRX = New Sockets.Socket(Sockets.AddressFamily.InterNetwork, Sockets.SocketType.Dgram, Sockets.ProtocolType.Udp)
 				Dim MyUdpState As New UdpState
@@ -184,7 +183,7 @@ Public Class NetCom
 				MyUdpState.udps = LocalUDPSocketRX
 				MyUdpState.adapter = IPv4UnicastAddress
 				MyUdpState.ep = SenderRemote
-				Dim ar As IAsyncResult = LocalUDPSocketRX.BeginReceiveFrom(AdapterData.LocalUDPSocketBuffer, 0, AdapterData.LocalUDPSocketBuffer.Length, SocketFlags.None, SenderRemote, AddressOf DataReceived, MyUdpState)
+				LocalUDPSocketRX.BeginReceiveFrom(AdapterData.LocalUDPSocketBuffer, 0, AdapterData.LocalUDPSocketBuffer.Length, SocketFlags.None, SenderRemote, AddressOf DataReceived, MyUdpState)
 				_AdaptersDataDict.Add(IPv4UnicastAddress, AdapterData)
 				_AdaptersDataDict(IPv4UnicastAddress).LocalUDPSocketRX = LocalUDPSocketRX
 				_AdaptersDataDict(IPv4UnicastAddress).LocalUDPSocketTX = LocalUDPSocketRX
@@ -234,9 +233,6 @@ Public Class NetCom
 	Private Sub DataReceived(ByVal ar As IAsyncResult)
 
 		Try
-
-			Dim packetDroppedDueToMultipleRXThreadAcessToRXBuffer As Integer = 1
-			Dim RXBytesStartIndex As Integer = 0
 
 			' get UDP state
 			Dim udps As Socket = CType(ar.AsyncState, UdpState).udps

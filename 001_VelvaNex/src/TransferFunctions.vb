@@ -81,7 +81,6 @@ Module TransferFunctions
 
     Friend Sub Client_ScanServers()
         SyncLock ClientTransferLock
-            Dim ms As Double = Stat_DelayStopWatch.Elapsed.TotalMilliseconds
             Stat_DelayStopWatch.Reset()
             Stat_DelayStopWatch.Start()
 
@@ -345,8 +344,7 @@ Module TransferFunctions
                 '-------------------------------------------------- Send requested slots to the client
                 For Each e As SlotIndexIndexPair In TransferRequestData.SlotIndexIndexPairList
                     If e.Left < FirstSlot Or e.Left > LastSlot Then Continue For
-                    Dim p As New SlotIndexValuePair(e.Right, Pribevel.Slots.ReadSlot(e.Left))
-                    TransferReplyData.IndexValuePairList.Add(p)
+                    TransferReplyData.IndexValuePairList.Add(New SlotIndexValuePair(e.Right, Pribevel.Slots.ReadSlot(e.Left)))
                 Next
 
 
@@ -359,8 +357,7 @@ Module TransferFunctions
                 '-------------------------------------------------- Send requested slots to the client
                 For Each e As SlotIndexIndexPair In TransferRequestData.SlotIndexIndexPairList
                     If Not ServerVirtualSlots.ContainsKey(e.Left) Then ServerVirtualSlots.Add(e.Left, 0.0!)
-                    Dim p As New SlotIndexValuePair(e.Right, ServerVirtualSlots(e.Left))
-                    TransferReplyData.IndexValuePairList.Add(p)
+                    TransferReplyData.IndexValuePairList.Add(New SlotIndexValuePair(e.Right, ServerVirtualSlots(e.Left)))
                 Next
             End If
 

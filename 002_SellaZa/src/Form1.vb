@@ -61,8 +61,6 @@ Public Class Form1
 
     Private Sub ScanServerReply(ByVal ScanServerReplyData As ClientRPC.ScanServerReplyType) Handles _ClientRPC.ScanServerReply
         ServerIP = ScanServerReplyData.IPAddr
-
-        Dim IPString As String = ServerIP.ToString
     End Sub
 
     Private Sub ScanServerRequestHandler(ByVal ScanServerRequestData As ServerRPC.ScanServerRequestType) Handles _ServerRPC.ScanServerRequest
@@ -72,9 +70,6 @@ Public Class Form1
         ScanServerReplyData.FWVer = ScanServerRequestData.FWVer
 
         _ServerRPC.ScanServerReply(ScanServerReplyData)
-
-        Dim IPString As String = ScanServerReplyData.IPAddr.ToString
-
     End Sub
 
     Private Sub Form1_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
@@ -152,8 +147,7 @@ Public Class Form1
                 ' A slot never written reads as 0 and is created on first read. These values live
                 ' only in memory and are not saved on close.
                 If Not ServerVirtualSlots.ContainsKey(slotnumber) Then ServerVirtualSlots.Add(slotnumber, 0.0F)
-                Dim pair2 As New SlotIndexValuePair(slotnumber, ServerVirtualSlots(slotnumber))
-                TransferReplyData.IndexValuePairList.Add(pair2)
+                TransferReplyData.IndexValuePairList.Add(New SlotIndexValuePair(slotnumber, ServerVirtualSlots(slotnumber)))
             Next
 
             _ServerRPC.TransferReply(IP, TransferReplyData)
@@ -649,7 +643,6 @@ Public Class Form1
         End Function
 
         Public Sub Add(ByVal Left As UShort, ByVal Right As UShort)
-            Dim slotindexIndexpair As New SlotIndexIndexPair(Left, Right)
             ' Keeps the pairs ascending by Left. A pair whose Left is already present goes in
             ' front of the existing ones.
             Dim insertposition As Integer = List.Count
@@ -657,20 +650,18 @@ Public Class Form1
                 If List(insertposition - 1).Left < Left Then Exit While
                 insertposition -= 1
             End While
-            List.Insert(insertposition, slotindexIndexpair)
+            List.Insert(insertposition, New SlotIndexIndexPair(Left, Right))
             ScrollList(WindowScrollActions.Still, List.Count)
         End Sub
 
         Public Function CurrentSlotGetClient() As UShort
             Dim index As Integer = ListCount() \ 2 - WindowRowOffset
-            Dim slot As UShort = List(index).Left
-            Return slot
+            Return List(index).Left
         End Function
 
         Public Function CurrentSlotGetServer() As UShort
             Dim index As Integer = ListCount() \ 2 - WindowRowOffset
-            Dim slot As UShort = List(index).Right
-            Return slot
+            Return List(index).Right
         End Function
 
         Public Function CurrentSlotRemove() As Short

@@ -189,10 +189,9 @@ Public Class NetCom
                 Dim LocalLoopbackEndPoint As New IPEndPoint(IPAddress.Any, LocalPort)
                 'SPECIAL ENDPOINT RX ASYNC MUST BE SET ANY IP AND ANY PORT
                 'ANY IP  ANY PORT ARE SET BY 0 ON THE IP AND ON THE PORT
-                Dim AsyncAnyEndPoint As New IPEndPoint(0, 0)
                 ' The any-address endpoint is a placeholder. EndReceiveFrom replaces it with the
                 ' real sender.
-                Dim EpAsync As EndPoint = CType(AsyncAnyEndPoint, EndPoint)
+                Dim EpAsync As EndPoint = New IPEndPoint(0, 0)
 
                 'CREATE HIGH PERFORMANCE UDP BINDED SOCKETS
                 RXUdpSocket = New Net.Sockets.Socket(Net.Sockets.AddressFamily.InterNetwork, Net.Sockets.SocketType.Dgram, Net.Sockets.ProtocolType.Udp)
@@ -216,7 +215,7 @@ Public Class NetCom
                 UdpStateStructure.ep = EpAsync
 
                 'SET THE ASYNCHRONOUS RECEIVE DELEGATE BEGIN RECEIVE
-                Dim ar As IAsyncResult = RXUdpSocket.BeginReceiveFrom(NewAdapter.LocalUDPSocketBuffer, 0, NewAdapter.LocalUDPSocketBuffer.Length, SocketFlags.None, EpAsync, AddressOf DataReceived, UdpStateStructure)
+                RXUdpSocket.BeginReceiveFrom(NewAdapter.LocalUDPSocketBuffer, 0, NewAdapter.LocalUDPSocketBuffer.Length, SocketFlags.None, EpAsync, AddressOf DataReceived, UdpStateStructure)
 
                 'ADD THE ADAPTER DATA OBJECTS AS NEW ENTRY IN THE DICTIONARY
                 _AdaptersDataDict.Add(IPv4UnicastAddress, NewAdapter)

@@ -49,21 +49,18 @@ Public Class ServerRPC
         Dim pos As Int32 = 0
         'COPY BYTES FROM OBJECT TO DATA VECTOR
         'COM PROTOCOL
-        Dim ComProtBytes As Byte() = Text.Encoding.Default.GetBytes(_NetCom._ComProt)
         ' Exactly 6 bytes are copied, so the encoded protocol name must be at least 6 bytes long.
-        Array.Copy(ComProtBytes, 0, SendBytes, pos, 6)
+        Array.Copy(Text.Encoding.Default.GetBytes(_NetCom._ComProt), 0, SendBytes, pos, 6)
         pos += 6
         'COM PROTOCOL VER
-        Dim ComProtVerBytes As Byte() = System.BitConverter.GetBytes(_NetCom._ComProtVer)
-        Array.Copy(ComProtVerBytes, 0, SendBytes, pos, 2)
+        Array.Copy(System.BitConverter.GetBytes(_NetCom._ComProtVer), 0, SendBytes, pos, 2)
         pos += 2
         'DIRECTION IS SERVER TO CLIENT
         SendBytes(pos) = &H53
         ' &H53 marks server to client. The receive side accepts only &H43.
         pos += 1
         'FETCHFIRMWAREVER
-        Dim FirmwareVersionBytes As Byte() = BitConverter.GetBytes(_NetCom._FirmwareVer)
-        Array.Copy(FirmwareVersionBytes, 0, SendBytes, pos, 2)
+        Array.Copy(BitConverter.GetBytes(_NetCom._FirmwareVer), 0, SendBytes, pos, 2)
         pos += 2
         'SCAN = 0
         SendBytes(pos) = CByte(0)
