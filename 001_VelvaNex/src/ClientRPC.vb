@@ -162,7 +162,7 @@ Public Class ClientRPC
         FunctionId = Data(i) : i += 1
 
         ' Unknown function ids raise no event.
-        Select Case CType(FunctionId, Byte)
+        Select Case FunctionId
 
                 Case FuncId.SCAN
                     Dim ScanServerReplyData As ScanServerReplyType

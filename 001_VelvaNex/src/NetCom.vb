@@ -374,8 +374,8 @@ Public Class NetCom
 	End Function
 
 	Friend Sub ShowException(ByVal ex As Exception)
-		Debug.Print(ex.StackTrace.ToString)
-		Debug.Print(ex.Message.ToString)
+		Debug.Print(ex.StackTrace)
+		Debug.Print(ex.Message)
 	End Sub
 
 End Class

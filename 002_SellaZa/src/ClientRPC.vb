@@ -50,7 +50,7 @@ Public Class ClientRPC
         Array.Copy(BitConverter.GetBytes(_NetCom._ComProtVer), 0, buff, indx, 2) : indx += 2 'Com Version
         buff(indx) = Asc("C") : indx += 1 'Message sender
         Array.Copy(BitConverter.GetBytes(_NetCom._FirmwareVer), 0, buff, indx, 2) : indx += 2 'Sender's FW version
-        buff(indx) = CByte(FuncId.SCAN) : indx += 1 'Func Id
+        buff(indx) = FuncId.SCAN : indx += 1 'Func Id
 
         _NetCom.FirstTXToLAN(buff)
     End Sub
@@ -73,7 +73,7 @@ Public Class ClientRPC
         Array.Copy(BitConverter.GetBytes(_NetCom._ComProtVer), 0, buff, indx, 2) : indx += 2 'Com Version
         buff(indx) = Asc("C") : indx += 1 'Message sender
         Array.Copy(BitConverter.GetBytes(_NetCom._FirmwareVer), 0, buff, indx, 2) : indx += 2 'Sender's FW version
-        buff(indx) = CByte(FuncId.TRANSFER) : indx += 1 'Func Id
+        buff(indx) = FuncId.TRANSFER : indx += 1 'Func Id
         ' CShort throws an OverflowException if there are more than 32767 pairs. The same applies
         ' to the index count.
         Array.Copy(BitConverter.GetBytes(CShort(TransferRequestData.SlotIndexValuePairList.Count)), 0, buff, indx, 2) : indx += 2 'Number of Index/value pairs

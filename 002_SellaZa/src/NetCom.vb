@@ -364,7 +364,7 @@ Public Class NetCom
                 Dim IPv4NetworkMask() As Byte = UnicastIPv4Mask.GetAddressBytes
                 Dim IPv4BroadCastAddress() As Byte = UnicastIPv4Address.GetAddressBytes
                 For i As Integer = 0 To 3
-                    IPv4BroadCastAddress(i) = CByte(IPv4Address(i) Or Not (IPv4NetworkMask(i)))
+                    IPv4BroadCastAddress(i) = IPv4Address(i) Or Not (IPv4NetworkMask(i))
                 Next
                 Dim ByteConvertedIPv4BroadcastAddress As New IPAddress(IPv4BroadCastAddress)
 

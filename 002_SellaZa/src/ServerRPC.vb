@@ -62,8 +62,8 @@ Public Class ServerRPC
         'FETCHFIRMWAREVER
         Array.Copy(BitConverter.GetBytes(_NetCom._FirmwareVer), 0, SendBytes, pos, 2)
         pos += 2
-        'SCAN = 0
-        SendBytes(pos) = CByte(0)
+        'FUNCTION ID
+        SendBytes(pos) = FuncId.SCAN
         pos += 1
 
         _NetCom.TX(ScanServerReplyData.IPAddr, SendBytes)
@@ -102,8 +102,7 @@ Public Class ServerRPC
         Array.Copy(BitConverter.GetBytes(_NetCom._FirmwareVer), 0, SendBytes, pos, 2)
         pos += 2
         'FUNCTION ID
-        'TRANSFER = 1
-        SendBytes(pos) = CByte(1)
+        SendBytes(pos) = FuncId.TRANSFER
         pos += 1
         'WRITE SLOTVALUEPAIR IN LITTLE ENDIANS ORDER
         Array.Copy(BitConverter.GetBytes(CShort(TransferReplyData.IndexValuePairList.Count)), 0, SendBytes, pos, 2)
