@@ -175,10 +175,10 @@ Public Class ClientRPC
 
 
                 Case FuncId.TRANSFER
-                    Dim TranferReplyData As New TransferReplyType
-                    TranferReplyData.IPAddr = IP
-                    TranferReplyData.FWVer = FirmwareVer
-                    TranferReplyData.IndexValuePairList = New List(Of TransferFunctions.SlotIndexValuePair)
+                    Dim TransferReplyData As New TransferReplyType
+                    TransferReplyData.IPAddr = IP
+                    TransferReplyData.FWVer = FirmwareVer
+                    TransferReplyData.IndexValuePairList = New List(Of TransferFunctions.SlotIndexValuePair)
 
                     If Data.Length < i + 2 Then Exit Sub
                     Dim ListCount As UInt16 = BitConverter.ToUInt16(Data, i) : i += 2
@@ -188,18 +188,18 @@ Public Class ClientRPC
                     ' With a zero count the reply is still raised, carrying an empty list.
                     If ListCount > 0 Then
 
-                        Dim SingeEntryId As UInt16
+                        Dim SingleEntryId As UInt16
                         Dim SlotIndex As UInt16
                         Dim SlotValue As Single
-                        For SingeEntryId = 0 To (ListCount - 1)
+                        For SingleEntryId = 0 To (ListCount - 1)
                             SlotIndex = BitConverter.ToUInt16(Data, i) : i += 2
                             SlotValue = BitConverter.ToSingle(Data, i) : i += 4
-                            TranferReplyData.IndexValuePairList.Add(New TransferFunctions.SlotIndexValuePair(SlotIndex, SlotValue))
+                            TransferReplyData.IndexValuePairList.Add(New TransferFunctions.SlotIndexValuePair(SlotIndex, SlotValue))
                         Next
 
                     End If
 
-                    RaiseEvent TransferReply(TranferReplyData)
+                    RaiseEvent TransferReply(TransferReplyData)
 
         End Select
 

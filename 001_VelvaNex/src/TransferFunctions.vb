@@ -227,16 +227,16 @@ Module TransferFunctions
 #End Region
 
 #Region " Client and Server functions for transfer request and reply"
-    Friend Sub ClientTranferDataRequest()
+    Friend Sub ClientTransferDataRequest()
         If ServerIP Is Nothing Then Return
 
         SyncLock ClientTransferLock
-            Dim ClientTranferData As New ClientRPC.TransferRequestType
+            Dim ClientTransferData As New ClientRPC.TransferRequestType
 
             '----------------------------------------------------- Send Slots values to the server
-            ClientTranferData.SlotIndexValuePairList = New List(Of SlotIndexValuePair)
+            ClientTransferData.SlotIndexValuePairList = New List(Of SlotIndexValuePair)
             For Each e As SlotIndexIndexPair In ClientServerList
-                ClientTranferData.SlotIndexValuePairList.Add( _
+                ClientTransferData.SlotIndexValuePairList.Add( _
                                                   New SlotIndexValuePair( _
                                                   e.Right, _
                                                   Pribevel.Slots.ReadSlot(e.Left) _
@@ -244,16 +244,16 @@ Module TransferFunctions
             Next
 
             '----------------------------------------------------- Ask for some server Slots
-            ClientTranferData.SlotIndexIndexPairList = New List(Of SlotIndexIndexPair)
+            ClientTransferData.SlotIndexIndexPairList = New List(Of SlotIndexIndexPair)
             For Each e As SlotIndexIndexPair In ServerClientList
-                ClientTranferData.SlotIndexIndexPairList.Add( _
+                ClientTransferData.SlotIndexIndexPairList.Add( _
                                                     New SlotIndexIndexPair( _
                                                     e.Left, _
                                                     e.Right _
                                                     ))
             Next
             ' send data to the server
-            ClientRPC1.TransferRequest(ServerIP, ClientTranferData)
+            ClientRPC1.TransferRequest(ServerIP, ClientTransferData)
             SentPackets += 1
         End SyncLock
     End Sub
@@ -390,7 +390,7 @@ Module TransferFunctions
     End Sub
     Private Sub FastThread_Execute()
         Do
-            ClientTranferDataRequest()
+            ClientTransferDataRequest()
             Threading.Thread.Sleep(TransferFunctions.LoopTimeMillisec)
         Loop Until FastTimerThreadStop
     End Sub
