@@ -127,15 +127,15 @@ Public Class ClientRPC
         ' Function ids other than SCAN and TRANSFER are silently ignored.
         Select Case fnId
             Case FuncId.SCAN
-                Dim SPRD As ScanServerReplyType
-                SPRD.IPAddr = IP
-                SPRD.FWVer = FWVer
-                RaiseEvent ScanServerReply(SPRD)
+                Dim ScanServerReplyData As ScanServerReplyType
+                ScanServerReplyData.IPAddr = IP
+                ScanServerReplyData.FWVer = FWVer
+                RaiseEvent ScanServerReply(ScanServerReplyData)
             Case FuncId.TRANSFER
-                Dim SPRD As New TransferReplyType
-                SPRD.IPAddr = IP
-                SPRD.FWVer = FWVer
-                SPRD.IndexValuePairList = New List(Of Form1.SlotIndexValuePair)
+                Dim TransferReplyData As New TransferReplyType
+                TransferReplyData.IPAddr = IP
+                TransferReplyData.FWVer = FWVer
+                TransferReplyData.IndexValuePairList = New List(Of Form1.SlotIndexValuePair)
                 If Data.Length - indx < 2 Then Exit Sub 'Incomplete message
                 Dim numOfIndexVals As UInt16 = BitConverter.ToUInt16(Data, indx) : indx += 2
                 ' A truncated pair block drops the whole reply without raising an event. For
@@ -148,10 +148,10 @@ Public Class ClientRPC
                         Dim iv As New Form1.SlotIndexValuePair(0, 0)
                         iv.Index = BitConverter.ToUInt16(Data, indx) : indx += 2
                         iv.Value = BitConverter.ToSingle(Data, indx) : indx += 4
-                        SPRD.IndexValuePairList.Add(iv)
+                        TransferReplyData.IndexValuePairList.Add(iv)
                     Next
                 End If
-                RaiseEvent TransferReply(SPRD)
+                RaiseEvent TransferReply(TransferReplyData)
         End Select
 
     End Sub
