@@ -120,12 +120,12 @@ Public Class NetCom
 	End Sub
 
 	Friend Sub RequestTrans(ByVal IP As IPAddress)
-		Dim adapterdata As TransactionData
+		Dim NewTransactionData As TransactionData
 
 		If _TransactionsDataDict.ContainsKey(IP) = False Then
-			adapterdata = New TransactionData
-			adapterdata.AdapterIP = _TransactionsDataDict(IP).AdapterIP
-			_TransactionsDataDict.Add(IP, adapterdata)
+			NewTransactionData = New TransactionData
+			NewTransactionData.AdapterIP = _TransactionsDataDict(IP).AdapterIP
+			_TransactionsDataDict.Add(IP, NewTransactionData)
 		End If
 
 		_TransactionsDataDict(IP).RequestCounter += 1
@@ -263,12 +263,12 @@ Public Class NetCom
 			' Only the first packet from an address records the receiving adapter. Later
 			' packets from the same address on another adapter keep the first one.
 			If _TransactionsDataDict.ContainsKey(IP) = False Then
-				Dim adapterdata As New TransactionData
-				adapterdata.RemoteIPEndPoint = CType(ep, IPEndPoint)
-				adapterdata.AdapterIP = adapter
-				adapterdata.ReplayCounter = 0
-				adapterdata.RequestCounter = 0
-				_TransactionsDataDict.Add(IP, adapterdata)
+				Dim NewTransactionData As New TransactionData
+				NewTransactionData.RemoteIPEndPoint = CType(ep, IPEndPoint)
+				NewTransactionData.AdapterIP = adapter
+				NewTransactionData.ReplayCounter = 0
+				NewTransactionData.RequestCounter = 0
+				_TransactionsDataDict.Add(IP, NewTransactionData)
 			End If
 
 			' Refreshed on every packet, so replies go to the port the sender used last, not

@@ -65,11 +65,11 @@ Public Class NetCom
     Friend Sub FirstTXToWAN(ByVal IP As System.Net.IPAddress, ByVal Port As Int32, ByVal Data As Byte())
         ' The same packet goes out through every adapter's send socket to one fixed endpoint. The
         ' OS route decides which copy actually leaves.
-        Dim SocketAutoBound As New IPEndPoint(IP, Port)
+        Dim RemoteEndPoint As New IPEndPoint(IP, Port)
         For Each Adapter As KeyValuePair(Of System.Net.IPAddress, AdapterData) In _AdaptersDataDict
             Try
                 'TRANSMIT PACKET READY  
-                Adapter.Value.LocalUDPSocketTX.SendTo(Data, Data.Length, Net.Sockets.SocketFlags.None, SocketAutoBound)
+                Adapter.Value.LocalUDPSocketTX.SendTo(Data, Data.Length, Net.Sockets.SocketFlags.None, RemoteEndPoint)
             Catch ex1 As ArgumentNullException
             Catch ex2 As KeyNotFoundException
             Catch ex As Exception
@@ -85,10 +85,10 @@ Public Class NetCom
     Friend Sub FirstTXToLAN(ByVal Data As Byte())
         For Each Adapter As KeyValuePair(Of System.Net.IPAddress, AdapterData) In _AdaptersDataDict
             'CHOOSE IP ADDRESS AND PORT FOR TRANSACTION
-            Dim SocketAutoBound As New IPEndPoint(Adapter.Value.BroadcastAddress, _RemotePort)
+            Dim RemoteEndPoint As New IPEndPoint(Adapter.Value.BroadcastAddress, _RemotePort)
             Try
                 'TRANSMIT PACKET READY  
-                Adapter.Value.LocalUDPSocketTX.SendTo(Data, Data.Length, Net.Sockets.SocketFlags.None, SocketAutoBound)
+                Adapter.Value.LocalUDPSocketTX.SendTo(Data, Data.Length, Net.Sockets.SocketFlags.None, RemoteEndPoint)
             Catch ex1 As ArgumentNullException
             Catch ex2 As KeyNotFoundException
             Catch ex As Exception
@@ -186,7 +186,7 @@ Public Class NetCom
         If Not _AdaptersDataDict.ContainsKey(IPv4UnicastAddress) Then
             Dim RXUdpSocket As Net.Sockets.Socket = Nothing
             Try
-                Dim LocalLoopbackEndPoint As New IPEndPoint(IPAddress.Any, LocalPort)
+                Dim LocalEndPoint As New IPEndPoint(IPAddress.Any, LocalPort)
                 'SPECIAL ENDPOINT RX ASYNC MUST BE SET ANY IP AND ANY PORT
                 'ANY IP  ANY PORT ARE SET BY 0 ON THE IP AND ON THE PORT
                 ' The any-address endpoint is a placeholder. EndReceiveFrom replaces it with the
@@ -206,7 +206,7 @@ Public Class NetCom
                 ' same port.
                 RXUdpSocket.SetSocketOption(Net.Sockets.SocketOptionLevel.Socket, Net.Sockets.SocketOptionName.ReuseAddress, True)
                 RXUdpSocket.SetSocketOption(Net.Sockets.SocketOptionLevel.Socket, Net.Sockets.SocketOptionName.Broadcast, True)
-                RXUdpSocket.Bind(LocalLoopbackEndPoint)
+                RXUdpSocket.Bind(LocalEndPoint)
 
                 ' This state object travels with every receive on this adapter, so DataReceived
                 ' knows which adapter and buffer the packet used.
