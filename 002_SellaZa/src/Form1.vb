@@ -193,8 +193,8 @@ Public Class Form1
         Else
             ' Undoes a pairing: both slots of the centred pair go back to the available lists,
             ' each re-inserted in ascending order.
-            Dim ClientSlot As UShort = ClientServerList.CurrentSlotGetClient()
-            Dim ServerSlot As UShort = ClientServerList.CurrentSlotGetServer()
+            Dim ClientSlot As UShort = ClientServerList.CurrentSlotGetLeft()
+            Dim ServerSlot As UShort = ClientServerList.CurrentSlotGetRight()
             ClientServerList.CurrentSlotRemove()
             ClientList.Add(ClientSlot)
             ServerList.Add(ServerSlot)
@@ -209,8 +209,8 @@ Public Class Form1
             Exit Sub
         Else
             ' In this list the left slot is the server's and the right slot is the client's
-            Dim ClientSlot As UShort = ServerClientList.CurrentSlotGetServer()
-            Dim ServerSlot As UShort = ServerClientList.CurrentSlotGetClient()
+            Dim ClientSlot As UShort = ServerClientList.CurrentSlotGetRight()
+            Dim ServerSlot As UShort = ServerClientList.CurrentSlotGetLeft()
             ServerClientList.CurrentSlotRemove()
             ClientList.Add(ClientSlot)
             ServerList.Add(ServerSlot)
@@ -613,13 +613,13 @@ Public Class Form1
             e.Graphics.FillRectangle(Brushes.Yellow, 0, 152, e.ClipRectangle.Width, 15)
             e.Graphics.DrawRectangle(Pens.Black, 0, 152, e.ClipRectangle.Width - 1, 15)
 
-            Dim server_to_client As String = "C"
-            Dim client_to_server As String = "S"
+            Dim left_prefix As String = "C"
+            Dim right_prefix As String = "S"
             ' The prefixes depend on the file name, because in the server-to-client list Left is a
             ' server slot and Right a client slot. Renaming that file changes the labels.
             If Me.Name = "ServerClientList.cfg" Then
-                server_to_client = "S"
-                client_to_server = "C"
+                left_prefix = "S"
+                right_prefix = "C"
             End If
 
             Dim lin As Integer = 0
@@ -628,7 +628,7 @@ Public Class Form1
                     Dim tmp_str As String
                     Dim size As SizeF
 
-                    tmp_str = server_to_client & List(lin).Left.ToString & " -> " & client_to_server & List(lin).Right.ToString
+                    tmp_str = left_prefix & List(lin).Left.ToString & " -> " & right_prefix & List(lin).Right.ToString
                     size = e.Graphics.MeasureString(tmp_str, font)
                     e.Graphics.DrawString(tmp_str, font, Brushes.Black, (e.ClipRectangle.Width - size.Width) / 2, 15 * row)
 
@@ -654,21 +654,21 @@ Public Class Form1
             ScrollList(WindowScrollActions.Still, List.Count)
         End Sub
 
-        Public Function CurrentSlotGetClient() As UShort
+        Public Function CurrentSlotGetLeft() As UShort
             Dim index As Integer = ListCount() \ 2 - WindowRowOffset
             Return List(index).Left
         End Function
 
-        Public Function CurrentSlotGetServer() As UShort
+        Public Function CurrentSlotGetRight() As UShort
             Dim index As Integer = ListCount() \ 2 - WindowRowOffset
             Return List(index).Right
         End Function
 
-        Public Function CurrentSlotRemove() As Short
+        Public Sub CurrentSlotRemove()
             Dim index As Integer = ListCount() \ 2 - WindowRowOffset
             List.RemoveAt(index)
             ScrollList(WindowScrollActions.Still, List.Count)
-        End Function
+        End Sub
 
     End Class
 
