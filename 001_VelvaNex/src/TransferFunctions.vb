@@ -163,8 +163,8 @@ Module TransferFunctions
                             server1 = GetNumberAfterWord(l, "server")
                             server2 = GetSecondNumberAfterWord(l, "server")
                             If server2 > server1 Then
-                                For server As UShort = 0 To server2 - server1
-                                    ClientServerList.Add(New SlotIndexIndexPair(slot1 + server, server1 + server))
+                                For offset As UShort = 0 To server2 - server1
+                                    ClientServerList.Add(New SlotIndexIndexPair(slot1 + offset, server1 + offset))
                                 Next
                             End If
 
@@ -174,8 +174,8 @@ Module TransferFunctions
                             slot1 = GetNumberAfterWord(l, "slot")
                             slot2 = GetSecondNumberAfterWord(l, "slot")
                             If slot2 > slot1 Then
-                                For slot As UShort = 0 To slot2 - slot1
-                                    ServerClientList.Add(New SlotIndexIndexPair(server1 + slot, slot1 + slot))
+                                For offset As UShort = 0 To slot2 - slot1
+                                    ServerClientList.Add(New SlotIndexIndexPair(server1 + offset, slot1 + offset))
                                 Next
                             End If
                         End If
