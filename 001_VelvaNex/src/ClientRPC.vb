@@ -13,19 +13,19 @@ Public Class ClientRPC
         Return _NetCom.ScanAdapters(LocalPort, RemotePort)
     End Function
 
-    Friend Sub GetConnectionStats(ByVal SourceIP As String, ByRef RequestCounter As Integer, ByRef ReplayCounter As Integer)
+    Friend Sub GetConnectionStats(ByVal SourceIP As String, ByRef RequestCounter As Integer, ByRef ReplyCounter As Integer)
 
         Dim ipIn As IPAddress = Nothing
 
         ' An unparsable address leaves both counters as the caller passed them.
         If IPAddress.TryParse(SourceIP, ipIn) Then
-            _NetCom.GetConnectionStats(ipIn, RequestCounter, ReplayCounter)
+            _NetCom.GetConnectionStats(ipIn, RequestCounter, ReplyCounter)
         End If
   
     End Sub
 
-    Friend Sub GetTotalConnectionsStats(ByRef RequestCounter As Integer, ByRef ReplayCounter As Integer)
-         _NetCom.GetTotalConnectionsStats(RequestCounter, ReplayCounter)
+    Friend Sub GetTotalConnectionsStats(ByRef RequestCounter As Integer, ByRef ReplyCounter As Integer)
+         _NetCom.GetTotalConnectionsStats(RequestCounter, ReplyCounter)
     End Sub
 
     Friend Sub ResetConnectionStats()

@@ -16,7 +16,7 @@ Public Class NetCom
 
 	' The counters
 	Private _TotalRequestCounter As Integer
-	Private _TotalReplayCounter As Integer
+	Private _TotalReplyCounter As Integer
 	Private _TotalReceivedPacketsCounter As Integer
 
 	' The ports
@@ -108,14 +108,14 @@ Public Class NetCom
 	End Sub
 
 	' Counters management
-	Friend Sub GetConnectionStats(ByVal IP As IPAddress, ByRef RequestCounter As Integer, ByRef ReplayCounter As Integer)
+	Friend Sub GetConnectionStats(ByVal IP As IPAddress, ByRef RequestCounter As Integer, ByRef ReplyCounter As Integer)
 		' An unknown address reports zero for both counters.
 		If _TransactionsDataDict.ContainsKey(IP) = True Then
 			RequestCounter = _TransactionsDataDict(IP).RequestCounter
-			ReplayCounter = _TransactionsDataDict(IP).ReplayCounter
+			ReplyCounter = _TransactionsDataDict(IP).ReplyCounter
 		Else
 			RequestCounter = 0
-			ReplayCounter = 0
+			ReplyCounter = 0
 		End If
 	End Sub
 
@@ -132,28 +132,28 @@ Public Class NetCom
 		_TotalRequestCounter += 1
 	End Sub
 
-	Friend Sub ReplayTrans(ByVal IP As IPAddress)
+	Friend Sub ReplyTrans(ByVal IP As IPAddress)
 		If _TransactionsDataDict.ContainsKey(IP) = True Then
 			' Counts only for known addresses. Unknown ones are ignored.
-			_TransactionsDataDict(IP).ReplayCounter += 1
-			_TotalReplayCounter += 1
+			_TransactionsDataDict(IP).ReplyCounter += 1
+			_TotalReplyCounter += 1
 		End If
 	End Sub
 
-	Friend Sub GetTotalConnectionsStats(ByRef RequestCounter As Integer, ByRef ReplayCounter As Integer)
+	Friend Sub GetTotalConnectionsStats(ByRef RequestCounter As Integer, ByRef ReplyCounter As Integer)
 		RequestCounter = _TotalRequestCounter
-		ReplayCounter = _TotalReplayCounter
+		ReplyCounter = _TotalReplyCounter
 	End Sub
 
 	Friend Sub ResetConnectionsStats()
 		' Entries are kept and only zeroed, so known senders can still be replied to.
 		For Each p As KeyValuePair(Of IPAddress, TransactionData) In _TransactionsDataDict
 			p.Value.RequestCounter = 0
-			p.Value.ReplayCounter = 0
+			p.Value.ReplyCounter = 0
 		Next
 
 		_TotalRequestCounter = 0
-		_TotalReplayCounter = 0
+		_TotalReplyCounter = 0
 		_TotalReceivedPacketsCounter = 0
 	End Sub
 
@@ -224,7 +224,7 @@ Public Class NetCom
 		_Semaphore1.Release()
 
 		_TotalRequestCounter = 0
-		_TotalReplayCounter = 0
+		_TotalReplyCounter = 0
 		_TotalReceivedPacketsCounter = 0
 
 	End Sub
@@ -266,7 +266,7 @@ Public Class NetCom
 				Dim NewTransactionData As New TransactionData
 				NewTransactionData.RemoteIPEndPoint = CType(ep, IPEndPoint)
 				NewTransactionData.AdapterIP = adapter
-				NewTransactionData.ReplayCounter = 0
+				NewTransactionData.ReplyCounter = 0
 				NewTransactionData.RequestCounter = 0
 				_TransactionsDataDict.Add(IP, NewTransactionData)
 			End If
@@ -274,7 +274,7 @@ Public Class NetCom
 			' Refreshed on every packet, so replies go to the port the sender used last, not
 			' the one from its first packet.
 			_TransactionsDataDict(IP).RemoteIPEndPoint = CType(ep, IPEndPoint)
-			ReplayTrans(IP)
+			ReplyTrans(IP)
 
 			_Semaphore1.Release()
 
@@ -304,7 +304,7 @@ Public Class NetCom
 	' Class to associate and store counters
 	Private Class TransactionData
 		Friend RequestCounter As Integer
-		Friend ReplayCounter As Integer
+		Friend ReplyCounter As Integer
 		Friend AdapterIP As IPAddress
 		Friend RemoteIPEndPoint As IPEndPoint
 	End Class

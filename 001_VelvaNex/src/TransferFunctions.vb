@@ -320,7 +320,7 @@ Module TransferFunctions
 
 #End Region
 
-#Region " Server Request Replay support functions"
+#Region " Server Request Reply support functions"
     Private Sub ScanServerRequestHandler(ScanServerRequestData As ServerRPC.ScanServerRequestType) Handles ServerRPC1.ScanServerRequest
         Dim ScanServerReplyData As ServerRPC.ScanServerReplyType
         ScanServerReplyData.IPAddr = ScanServerRequestData.IPAddr

@@ -17,14 +17,14 @@ Public Class ClientRPC
         Return _NetCom.ScanAdapters(LocalPort, RemotePort)
     End Function
 
-    Friend Sub GetConnectionStats(SourceIP As String, ByRef RequestCounter As Integer, ByRef ReplayCounter As Integer)
+    Friend Sub GetConnectionStats(SourceIP As String, ByRef RequestCounter As Integer, ByRef ReplyCounter As Integer)
         Dim ip As Net.IPAddress = Nothing
         ' If the address can't be parsed, the counters are left unchanged.
-        If Net.IPAddress.TryParse(SourceIP, ip) Then _NetCom.GetConnectionStats(ip, RequestCounter, ReplayCounter)
+        If Net.IPAddress.TryParse(SourceIP, ip) Then _NetCom.GetConnectionStats(ip, RequestCounter, ReplyCounter)
     End Sub
 
-    Friend Sub GetTotalConnectionsStats(ByRef RequestCounter As Integer, ByRef ReplayCounter As Integer)
-        _NetCom.GetTotalConnectionsStats(RequestCounter, ReplayCounter)
+    Friend Sub GetTotalConnectionsStats(ByRef RequestCounter As Integer, ByRef ReplyCounter As Integer)
+        _NetCom.GetTotalConnectionsStats(RequestCounter, ReplyCounter)
     End Sub
 
     Friend Sub ResetConnectionStats()

@@ -29,7 +29,7 @@ Public Class NetCom
     Private _Semaphore1 As New Threading.Semaphore(1, 1)
     Private _AdaptersDataDict As New Dictionary(Of System.Net.IPAddress, AdapterData)
     Private _TotalRequestCounter As Int32
-    Private _TotalReplayCounter As Int32
+    Private _TotalReplyCounter As Int32
     Private _TotalReceivedPacketsCounter As Int32
 
     'LOCAL VARIABLES USED BY NETCOM
@@ -106,7 +106,7 @@ Public Class NetCom
 
     Private Class TransactionData
         Friend RequestCounter As Int32
-        Friend ReplayCounter As Int32
+        Friend ReplyCounter As Int32
         Friend AdapterIP As IPAddress
         Friend RemoteIPEndPoint As IPEndPoint
     End Class
@@ -126,13 +126,13 @@ Public Class NetCom
     Friend Event RXEvent(ByVal IP As IPAddress, ByVal Data As Byte())
 
     'CALLED BY SERVER OR CLIENT OBJECT AFTER A SCAN OR NEW TX
-    Friend Sub GetConnectionStats(ByVal IP As IPAddress, ByRef RequestCounter As Int32, ByRef ReplayCounter As Int32)
+    Friend Sub GetConnectionStats(ByVal IP As IPAddress, ByRef RequestCounter As Int32, ByRef ReplyCounter As Int32)
         RequestCounter = 0
-        ReplayCounter = 0
+        ReplyCounter = 0
         ' An IP never seen reports 0 for both counters.
         If _TransactionsDataDict.ContainsKey(IP) Then
             RequestCounter = _TransactionsDataDict.Item(IP).RequestCounter
-            ReplayCounter = _TransactionsDataDict.Item(IP).ReplayCounter
+            ReplyCounter = _TransactionsDataDict.Item(IP).ReplyCounter
         End If
     End Sub
 
@@ -149,17 +149,17 @@ Public Class NetCom
 
 
     'ONLY CALLED BY NETCOM
-    Friend Sub ReplayTrans(ByVal IP As IPAddress)
+    Friend Sub ReplyTrans(ByVal IP As IPAddress)
         If _TransactionsDataDict.ContainsKey(IP) Then
-            _TransactionsDataDict.Item(IP).ReplayCounter += 1
-            _TotalReplayCounter += 1
+            _TransactionsDataDict.Item(IP).ReplyCounter += 1
+            _TotalReplyCounter += 1
         End If
     End Sub
 
     'ONLY CALLED BY CLIENTS
-    Friend Sub GetTotalConnectionsStats(ByRef RequestCounter As Int32, ByRef ReplayCounter As Int32)
+    Friend Sub GetTotalConnectionsStats(ByRef RequestCounter As Int32, ByRef ReplyCounter As Int32)
         RequestCounter = _TotalRequestCounter
-        ReplayCounter = _TotalReplayCounter
+        ReplyCounter = _TotalReplyCounter
     End Sub
 
     'ONLY CALLED BY CLIENTS
@@ -167,10 +167,10 @@ Public Class NetCom
         ' Counters are zeroed but transaction entries are kept, so known devices stay addressable.
         For Each ConnectionTransaction As KeyValuePair(Of IPAddress, TransactionData) In _TransactionsDataDict
             ConnectionTransaction.Value.RequestCounter = 0
-            ConnectionTransaction.Value.ReplayCounter = 0
+            ConnectionTransaction.Value.ReplyCounter = 0
         Next
         _TotalRequestCounter = 0
-        _TotalReplayCounter = 0
+        _TotalReplyCounter = 0
         _TotalReceivedPacketsCounter = 0
     End Sub
 
@@ -258,7 +258,7 @@ Public Class NetCom
         _Semaphore1.Release()
 
         _TotalRequestCounter = 0
-        _TotalReplayCounter = 0
+        _TotalReplyCounter = 0
         _TotalReceivedPacketsCounter = 0
     End Sub
 
@@ -307,7 +307,7 @@ Public Class NetCom
                 NewTransactionData.AdapterIP = Adapter
 
                 'SET COMMUNICATION STATISTICS
-                NewTransactionData.ReplayCounter = 0
+                NewTransactionData.ReplyCounter = 0
                 NewTransactionData.RequestCounter = 0
 
                 'ADD A NEW TRANSACTION WITH SRCIP ADDRESS
@@ -317,7 +317,7 @@ Public Class NetCom
             _TransactionsDataDict.Item(SrcIP).RemoteIPEndPoint = DirectCast(sender, IPEndPoint)
             ' The endpoint is overwritten on every packet, so replies go to the sender's latest
             ' address and port.
-            ReplayTrans(SrcIP)
+            ReplyTrans(SrcIP)
             _Semaphore1.Release()
             _TotalReceivedPacketsCounter += 1
 

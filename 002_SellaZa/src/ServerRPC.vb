@@ -13,16 +13,16 @@ Public Class ServerRPC
     End Function
 
     'PUBLIC GET CONNECTIONS STATS REQUIRES AN INTERFACING STRING INSTEAD OF AN IP OBJECT
-    Friend Sub GetConnectionStats(ByVal SourceIP As String, ByRef RequestCounter As Int32, ByRef ReplayCounter As Int32)
+    Friend Sub GetConnectionStats(ByVal SourceIP As String, ByRef RequestCounter As Int32, ByRef ReplyCounter As Int32)
         Dim DestIP As System.Net.IPAddress = Nothing
         ' If the string does not parse, the ByRef counters keep whatever the caller passed in.
         If System.Net.IPAddress.TryParse(SourceIP, DestIP) Then
-            _NetCom.GetConnectionStats(DestIP, RequestCounter, ReplayCounter)
+            _NetCom.GetConnectionStats(DestIP, RequestCounter, ReplyCounter)
         End If
     End Sub
 
-    Friend Sub GetTotalConnectionsStats(ByRef RequestCounter As Int32, ByRef ReplayCounter As Int32)
-        _NetCom.GetTotalConnectionsStats(RequestCounter, ReplayCounter)
+    Friend Sub GetTotalConnectionsStats(ByRef RequestCounter As Int32, ByRef ReplyCounter As Int32)
+        _NetCom.GetTotalConnectionsStats(RequestCounter, ReplyCounter)
     End Sub
 
     Friend Sub ResetConnectionStats()
